@@ -240,6 +240,8 @@ Module GmailSyncModule
                     'Bisogna sincronizzare tutto, ossia cancellare synctoken
                     request.SyncToken = ""
                     events = request.Execute()
+                Else
+                    Throw
                 End If
             End Try
 

@@ -5,6 +5,7 @@ Imports Google.Apis.Json
 ''' key replaces what was stored before.
 ''' </summary>
 Public Class myIDataStore
+    Implements Google.Apis.Util.Store.IDataStore
 
     Private int_Campo As String
     Public Property Campo As String
@@ -20,7 +21,7 @@ Public Class myIDataStore
         int_Campo = Campo
     End Sub
 
-    Public Function StoreAsync(Of T)(key As String, value As T) As Threading.Tasks.Task
+    Public Function StoreAsync(Of T)(key As String, value As T) As Threading.Tasks.Task Implements Google.Apis.Util.Store.IDataStore.StoreAsync
         If String.IsNullOrEmpty(key) Then
             Throw New ArgumentException("Key MUST have a value")
         End If
@@ -32,7 +33,7 @@ Public Class myIDataStore
 
     End Function
 
-    Public Function DeleteAsync(Of T)(key As String) As Threading.Tasks.Task
+    Public Function DeleteAsync(Of T)(key As String) As Threading.Tasks.Task Implements Google.Apis.Util.Store.IDataStore.DeleteAsync
         If String.IsNullOrEmpty(key) Then
             Throw New ArgumentException("Key MUST have a value")
         End If
@@ -42,7 +43,7 @@ Public Class myIDataStore
 
     End Function
 
-    Public Function GetAsync(Of T)(key As String) As Threading.Tasks.Task(Of T)
+    Public Function GetAsync(Of T)(key As String) As Threading.Tasks.Task(Of T) Implements Google.Apis.Util.Store.IDataStore.GetAsync
         If String.IsNullOrEmpty(key) Then
             Throw New ArgumentException("Key MUST have a value")
         End If
@@ -65,7 +66,7 @@ Public Class myIDataStore
 
     End Function
 
-    Public Function ClearAsync() As Threading.Tasks.Task
+    Public Function ClearAsync() As Threading.Tasks.Task Implements Google.Apis.Util.Store.IDataStore.ClearAsync
         int_Campo = ""
         Return Threading.Tasks.TaskEx.Delay(0)
     End Function
