@@ -69,8 +69,7 @@ Public Module Studio
 
     ' The stored sync times (and the agenda's, with agenda) go back two minutes, as if the last run were older.
     Public Sub Indietro(Optional agenda As Boolean = True)
-        Sql("UPDATE GmailSyncTable SET DataSincronizzazione=@p0", Now.AddMinutes(-2))
-        If agenda Then Sql("UPDATE Scadenze SET DataUltimaModifica=@p0", Now.AddMinutes(-2))
+        Sql("UPDATE GmailSyncTable SET DataSincronizzazione=@p0" & If(agenda, "; UPDATE Scadenze SET DataUltimaModifica=@p0", ""), Now.AddMinutes(-2))
     End Sub
 
     ' A call to the calendar stand-in as a phone would make it.
