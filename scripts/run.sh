@@ -67,7 +67,8 @@ service)
   key=/etc/mono/registry/LocalMachine/system/currentcontrolset/services/ixrilia
   mkdir -p $key
   printf '<values>\n<value name="NomeServer" type="string">127.0.0.1,%s</value>\n<value name="PassWordDB" type="string">%s</value>\n<value name="Intervallo" type="string">%s</value>\n</values>\n' \
-    $SQL_PORT "$SA_PASSWORD" ${INTERVALLO:-300000} >$key/values.xml
+    $SQL_PORT "$SA_PASSWORD" 300000 >$key/values.xml
+  net stop IxriLia >/dev/null || true
   net start IxriLia && echo "IxriLia started (log: $run/eventlog, calendar: $GOOGLE_CALENDAR_BASE_URI)" ;;
 stop) stop_all ;;
 *) sed -n 2,8p "$0"; exit 2 ;;

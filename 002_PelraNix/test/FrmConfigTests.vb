@@ -94,6 +94,7 @@ Public Class FrmConfigTests
     End Sub
 
     <Fact> Sub AnnullaSi()
+        Registry.LocalMachine.DeleteSubKeyTree(Chiave, False)
         Dim f = Apri()
         Clicca(f, "btnCancel", DialogResult.Yes)
         Assert.True(f.IsDisposed)
