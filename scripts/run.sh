@@ -23,7 +23,7 @@ wait_port() { for i in $(seq 100); do (exec 3<>/dev/tcp/127.0.0.1/$1) 2>/dev/nul
 
 standins() {
   LANG=C pg_ctlcluster 15 main start 2>/dev/null || true
-  LANG=C su postgres -c "psql -tAc \"SELECT 1 FROM pg_roles WHERE rolname='root'\"" | grep -q 1 || su postgres -c "createuser -s root"
+  LANG=C su postgres -c "psql -tAc \"SELECT 1 FROM pg_roles WHERE rolname='root'\"" | grep -q 1 || LANG=C su postgres -c "createuser -s root"
   (exec 3<>/dev/tcp/127.0.0.1/$SQL_PORT) 2>/dev/null || {
     nohup dotnet $root/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll --port $SQL_PORT --password "$SA_PASSWORD" >$run/sqlserver.log 2>&1 &
     echo $! >$run/sqlserver.pid; }
