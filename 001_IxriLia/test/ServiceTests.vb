@@ -108,8 +108,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact> Sub AbilitazioniDellUtenteODefault()
-        Using cn As New SqlClient.SqlConnection($"Data Source={Server};Database=StudioTest;UID=sa;PWD={Password};MultipleActiveResultSets=true")
-            cn.Open()
+        Using cn = Apri("StudioTest")
             Dim a = Abilitazioni.myAbilitazioniAgenda(cn, "01", "AB"), n = Abilitazioni.myAbilitazioniAgenda(cn, "01", "ZZ")
             Assert.Equal((True, True, False), (a.Abilitato, a.Esporta, a.VediMotPrivati))
             Assert.Equal((False, False, False), (n.Abilitato, n.Esporta, n.VediMotPrivati))

@@ -18,10 +18,13 @@ Public Module Studio
         Return SqlSu("StudioTest", q, valori)
     End Function
 
+    Public Function Apri(db As String) As SqlConnection
+        Apri = New SqlConnection($"Data Source={Server};Database={db};UID=sa;PWD={Password};MultipleActiveResultSets=true")
+        Apri.Open()
+    End Function
+
     Public Function SqlSu(db As String, q As String, ParamArray valori() As Object) As Object
-        Using cn As New SqlConnection($"Data Source={Server};Database={db};UID=sa;PWD={Password};MultipleActiveResultSets=true"),
-              cmd As New SqlCommand(q, cn)
-            cn.Open()
+        Using cn = Apri(db), cmd As New SqlCommand(q, cn)
             For i = 0 To valori.Length - 1 : cmd.Parameters.AddWithValue("@p" & i, valori(i)) : Next
             Return cmd.ExecuteScalar()
         End Using
@@ -95,8 +98,7 @@ Public Module Studio
 
     Public Function Righe(q As String) As List(Of Object())
         Righe = New List(Of Object())
-        Using cn As New SqlConnection($"Data Source={Server};Database=StudioTest;UID=sa;PWD={Password}"), cmd As New SqlCommand(q, cn)
-            cn.Open()
+        Using cn = Apri("StudioTest"), cmd As New SqlCommand(q, cn)
             Dim r = cmd.ExecuteReader()
             While r.Read()
                 Dim v(r.FieldCount - 1) As Object : r.GetValues(v) : Righe.Add(v)
