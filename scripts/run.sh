@@ -66,8 +66,10 @@ service)
   sql -d Studio -Q "UPDATE GmailSetup SET Token='{\"access_token\":\"$CALENDAR_TOKEN\",\"token_type\":\"Bearer\",\"expires_in\":31536000,\"Issued\":\"$(date +%FT%T)\",\"IssuedUtc\":\"$(date -u +%FT%TZ)\"}'"
   key=/etc/mono/registry/LocalMachine/system/currentcontrolset/services/ixrilia
   mkdir -p $key
+  # The password encrypted with DPAPI for the whole machine, as the dialog stores it.
+  pw=$(csharp -r:System.Security -e 'print(Convert.ToBase64String(System.Security.Cryptography.ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(Environment.GetEnvironmentVariable("SA_PASSWORD")), null, System.Security.Cryptography.DataProtectionScope.LocalMachine)))')
   printf '<values>\n<value name="NomeServer" type="string">127.0.0.1,%s</value>\n<value name="PassWordDB" type="string">%s</value>\n<value name="Intervallo" type="string">%s</value>\n</values>\n' \
-    $SQL_PORT "$SA_PASSWORD" 300000 >$key/values.xml
+    $SQL_PORT "$pw" 300000 >$key/values.xml
   net stop IxriLia >/dev/null || true
   net start IxriLia && echo "IxriLia started (log: $run/eventlog, calendar: $GOOGLE_CALENDAR_BASE_URI)" ;;
 stop) stop_all ;;

@@ -7,9 +7,9 @@ Module Abilitazioni
     ''' </summary>
     Public Function myAbilitazioniAgenda(parCn As SqlClient.SqlConnection, ByVal parStudio As String, ByVal parUtente As String) As myTipoAgenda
 
+        Dim cmdReader As SqlDataReader = Nothing
         Try
             Dim cmd As SqlCommand
-            Dim cmdReader As SqlDataReader
             Dim myQuery As String
 
             'ricostruisce i privilegi dell'utente
@@ -21,23 +21,26 @@ Module Abilitazioni
             cmd.Parameters.AddWithValue("@Utente", If(parUtente, String.Empty))
             cmdReader = cmd.ExecuteReader
             ' The return of Read is ignored. With no matching row the Item access below throws,
-            ' and the catch returns the defaults.
+            ' the catch returns the defaults and Finally closes the reader.
             cmdReader.Read()
 
             If IsDBNull(cmdReader.Item("AgendaAbilitato")) Then
-                ' A null AgendaAbilitato also leaves Esporta and VediMotPrivati False.
+                ' A null AgendaAbilitato leaves the other fields at their defaults too.
                 myAbilitazioniAgenda.Abilitato = False
             Else
-                ' Inserimento, VisualizzaVaria and Elimina are never read here and stay 0, which
-                ' matches no SottoTipoAgenda value.
                 myAbilitazioniAgenda.Abilitato = cmdReader.Item("AgendaAbilitato")
                 myAbilitazioniAgenda.Esporta = cmdReader.Item("AgendaEsporta")
                 myAbilitazioniAgenda.VediMotPrivati = cmdReader.Item("AgendaVediPrivati")
+                myAbilitazioniAgenda.Inserimento = cmdReader.Item("AgendaInserisci")
+                myAbilitazioniAgenda.VisualizzaVaria = cmdReader.Item("AgendaVediVaria")
+                myAbilitazioniAgenda.Elimina = cmdReader.Item("AgendaElimina")
             End If
             cmdReader.Close()
 
         Catch ex As Exception
             ScriviLog(ex.Message, ex.StackTrace, "x")
+        Finally
+            If cmdReader IsNot Nothing Then cmdReader.Close()
         End Try
 
     End Function

@@ -37,8 +37,12 @@ Module GmailSyncModule
 
         Try
 
-            NomeServer = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\IxriLia").GetValue("NomeServer", "")
-            PasswordDB = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\IxriLia").GetValue("PassWordDB", "")
+            Using k = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\IxriLia")
+                NomeServer = k.GetValue("NomeServer", "")
+                PasswordDB = k.GetValue("PassWordDB", "")
+            End Using
+            'La password è salvata cifrata con DPAPI per l'intera macchina
+            If PasswordDB <> "" Then PasswordDB = Text.Encoding.UTF8.GetString(Security.Cryptography.ProtectedData.Unprotect(Convert.FromBase64String(PasswordDB), Nothing, Security.Cryptography.DataProtectionScope.LocalMachine))
 
             StrConnect = "Data Source=" & NomeServer & ";Database=Master;Persist Security Info=True;PWD=" & PasswordDB & ";UID=sa;MultipleActiveResultSets=true; Connect Timeout=100"
 
@@ -128,6 +132,7 @@ Module GmailSyncModule
 
         Catch ex As Exception
             ScriviLog(ex.Message, ex.StackTrace, "x")
+            Cn.Close()
         End Try
     End Function
     Private Function SistemaOra() As Boolean
@@ -153,9 +158,11 @@ Module GmailSyncModule
             Dim OraInternet As Boolean
             OraInternet = True
             'apro la chiave di registro
-            If Not Registry.LocalMachine.OpenSubKey("Software\PriroRen\VelvirexGoogleSync") Is Nothing Then
-                If Registry.LocalMachine.OpenSubKey("Software\PriroRen\VelvirexGoogleSync").GetValue("NoTimeSync", "0") = "1" Then OraInternet = False
-            End If
+            Using k = Registry.LocalMachine.OpenSubKey("Software\PriroRen\VelvirexGoogleSync")
+                If Not k Is Nothing Then
+                    If k.GetValue("NoTimeSync", "0") = "1" Then OraInternet = False
+                End If
+            End Using
 
             If OraInternet Then
                 Shell("net stop w32time", vbHide, True)
@@ -353,7 +360,7 @@ Module GmailSyncModule
                         Select Case remoteEvent.Status.ToUpper
                             Case "cancelled".ToUpper
                                 'Se la modifica in VelvirexLex è la più recente reinserisco l'evento, altrimenti do la scadenza per eseguita
-                                DataUltimaModificaVelvirexLex = rowScadenza("DataUltimaModifica")
+                                DataUltimaModificaVelvirexLex = If(IsDBNull(rowScadenza("DataUltimaModifica")), DataUltimaModificaGoogle, rowScadenza("DataUltimaModifica"))
                                 DataUltimaModificaGoogle = New Date(DataUltimaModificaGoogle.Year, DataUltimaModificaGoogle.Month, DataUltimaModificaGoogle.Day, DataUltimaModificaGoogle.Hour, DataUltimaModificaGoogle.Minute, 0)
                                 DataUltimaModificaVelvirexLex = New Date(DataUltimaModificaVelvirexLex.Year, DataUltimaModificaVelvirexLex.Month, DataUltimaModificaVelvirexLex.Day, DataUltimaModificaVelvirexLex.Hour, DataUltimaModificaVelvirexLex.Minute, 0)
                                 If DataUltimaModificaVelvirexLex > DataUltimaModificaGoogle Then
@@ -384,7 +391,7 @@ Module GmailSyncModule
                                         'è un'udienza
                                         If calRc!UdienzeModificateRinvio Then
 
-                                            If CDate(rowScadenza!Data) <> CDate(Format(remoteEvent.Start.DateTime, "dd/MM/yyyy")) Then
+                                            If remoteEvent.Start.DateTime IsNot Nothing AndAlso CDate(rowScadenza!Data) <> CDate(Format(remoteEvent.Start.DateTime, "dd/MM/yyyy")) Then
                                                 RinviaUdienza(rowScadenza!Id, remoteEvent, calRc)
                                             Else
                                                 AggiornaVelvirexLex(TipoRichiesta.Modifica, remoteEvent, rowScadenza, calRc)
@@ -513,7 +520,8 @@ Module GmailSyncModule
                         requestDelete = calService.Events.Delete(calRc("calendarId"), rc("IdScadenzaGmail"))
                         requestDelete.UserIp = calRc!PIVA
                         requestDelete.Execute()
-                    Catch ex As Exception
+                    Catch ex As Google.GoogleApiException When ex.HttpStatusCode = System.Net.HttpStatusCode.NotFound OrElse ex.HttpStatusCode = System.Net.HttpStatusCode.Gone
+                        'Evento già eliminato su Google
                     End Try
                 End While
 
@@ -568,6 +576,7 @@ Module GmailSyncModule
             Rc1.Close()
         Catch ex As Exception
             ScriviLog(ex.Message, ex.StackTrace, calId)
+            Throw
         End Try
 
 
@@ -600,6 +609,7 @@ Module GmailSyncModule
             Rc1.Close()
         Catch ex As Exception
             ScriviLog(ex.Message, ex.StackTrace, calId)
+            Throw
         End Try
 
     End Function
@@ -630,6 +640,7 @@ Module GmailSyncModule
 
         Catch ex As Exception
             ScriviLog(ex.Message, ex.StackTrace, "x")
+            Throw
         End Try
 
     End Function
@@ -831,15 +842,10 @@ Module GmailSyncModule
                     Rimanere = True
 
                     If parEvent.Start.DateTime Is Nothing Then
-                        'Evento in orario cambiato in evento fullDay, elimino e inserisco su VelvirexLex
+                        'Evento in orario cambiato in evento fullDay, elimino il collegamento e inserisco su VelvirexLex
                         'Diamo per scontato che in questo caso l'evento non sia ripetuto
                         Rimanere = False
                         IdPerElimina = parEvent.Id
-
-                        request = calService.Events.Delete(calRc("calendarid"), IdPerElimina)
-
-                        request.UserIp = calRc!PIVA
-                        request.Execute()
 
                         'Non lo metto dentro una funzione perchè è veramente raro, avvine, su un evento esistente in un sync, che il convertire da FullDay ad orario e viceversa
 
@@ -862,9 +868,6 @@ Module GmailSyncModule
 
                             Rimanere = False
                             IdPerElimina = parEvent.Id
-                            request = calService.Events.Delete(calRc("calendarid"), IdPerElimina)
-                            request.UserIp = calRc!PIVA
-                            request.Execute()
                             'Non lo metto dentro una funzione perchè è veramente raro, avvine, su un evento esistente in un sync, che il convertire da FullDay ad orario e viceversa
                             queryStr = "DELETE FROM GmailSyncTable WHERE IdConfigurazione=@IdConfigurazione AND IdScadenzaGmail=@IdGoogle"
 
@@ -925,6 +928,10 @@ Module GmailSyncModule
                         Comm.Parameters.AddWithValue("Id", parRow.Item("Id"))
                         Comm.ExecuteNonQuery()
 
+                    Else
+                        'La scadenza è data per eseguita e l'evento è inserito come nuovo (se su più giorni lo spezza e lo elimina da Google)
+                        DaiEseguita(parRow("Id"))
+                        AggiornaVelvirexLex(TipoRichiesta.Inserimento, parEvent, Nothing, calRc)
                     End If
             End Select
 
@@ -1182,6 +1189,8 @@ Module GmailSyncModule
 
         Catch ex As Exception
             ScriviLog(ex.Message, ex.StackTrace, "x")
+        Finally
+            If Rc1 IsNot Nothing Then Rc1.Close()
         End Try
 
     End Function
@@ -1212,6 +1221,8 @@ Module GmailSyncModule
 
         Catch ex As Exception
             ScriviLog(ex.Message, ex.StackTrace, "x")
+        Finally
+            If Rc1 IsNot Nothing Then Rc1.Close()
         End Try
 
     End Function

@@ -24,7 +24,10 @@ Public Class myService
         End If
 
         ' All done.  Turn the timer back on.
-        Dim Intervallo As String = CStr(Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\IxriLia").GetValue("Intervallo", "300000"))
+        Dim Intervallo As String
+        Using k = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\IxriLia")
+            Intervallo = CStr(k.GetValue("Intervallo", "300000"))
+        End Using
         ' The value is in milliseconds, so 300000 is five minutes. A non-numeric value makes CDbl
         ' throw.
         myTimer.Interval = CDbl(Intervallo)

@@ -54,7 +54,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact> Sub LoginRifiutato()
-        Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\IxriLia", True).SetValue("PassWordDB", "sbagliata")
+        Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\IxriLia", True).SetValue("PassWordDB", Cifrata("sbagliata"))
         Assert.False(GmailSyncModule.Sincronizza())
         Assert.Contains("Login failed", Log())
     End Sub
@@ -108,9 +108,12 @@ Public Class ServiceTests
     End Sub
 
     <Fact> Sub AbilitazioniDellUtenteODefault()
-        Using cn = Apri("StudioTest")
-            Dim a = Abilitazioni.myAbilitazioniAgenda(cn, "01", "AB"), n = Abilitazioni.myAbilitazioniAgenda(cn, "01", "ZZ")
+        ' Without MARS a reader left open by the user with no row would make the next call fail.
+        Using cn As New SqlClient.SqlConnection($"Data Source={Server};Database=StudioTest;UID=sa;PWD={Password}")
+            cn.Open()
+            Dim n = Abilitazioni.myAbilitazioniAgenda(cn, "01", "ZZ"), a = Abilitazioni.myAbilitazioniAgenda(cn, "01", "AB")
             Assert.Equal((True, True, False), (a.Abilitato, a.Esporta, a.VediMotPrivati))
+            Assert.Equal({Abilitazioni.SottoTipoAgenda.Si, Abilitazioni.SottoTipoAgenda.Si, Abilitazioni.SottoTipoAgenda.Si}, {a.Inserimento, a.VisualizzaVaria, a.Elimina})
             Assert.Equal((False, False, False), (n.Abilitato, n.Esporta, n.VediMotPrivati))
         End Using
     End Sub

@@ -1,6 +1,7 @@
 Imports System.Data.SqlClient
 Imports Microsoft.Win32
 Imports Newtonsoft.Json.Linq
+Imports System.Security.Cryptography
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -34,7 +35,7 @@ Public Module Studio
     Public Sub Prepara(Optional db As String = "StudioTest")
         Inizio = Now.AddSeconds(-1)
         Using k = Registry.LocalMachine.CreateSubKey("SYSTEM\CurrentControlSet\Services\IxriLia")
-            k.SetValue("NomeServer", Server) : k.SetValue("PassWordDB", Password) : k.SetValue("Intervallo", "420000")
+            k.SetValue("NomeServer", Server) : k.SetValue("PassWordDB", Cifrata(Password)) : k.SetValue("Intervallo", "420000")
         End Using
         Registry.LocalMachine.CreateSubKey("Software\PriroRen\VelvirexGoogleSync").SetValue("NoTimeSync", "1")
         If db <> "StudioTest" OrElse Not Creato Then
@@ -57,6 +58,11 @@ Public Module Studio
               EliminateEseguite, Reminder) VALUES ('01', @p0, @p1, 'AB', 10, 30, 1, 1, 1, 1, 0, 'AB', 'P1', 1, 1, 1, 1, 1)",
             Calendario, Token(Environment.GetEnvironmentVariable("CALENDAR_TOKEN")))
     End Sub
+
+    ' A password as the dialog stores it.
+    Public Function Cifrata(password As String) As String
+        Return Convert.ToBase64String(ProtectedData.Protect(Text.Encoding.UTF8.GetBytes(password), Nothing, DataProtectionScope.LocalMachine))
+    End Function
 
     ' A fresh OAuth token as GoogleWebAuthorizationBroker stores it.
     Public Function Token(accesso As String) As String

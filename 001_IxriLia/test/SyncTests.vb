@@ -87,6 +87,14 @@ Public Class SyncTests
         Assert.Equal(New Object() {id, Today.AddDays(1), DBNull.Value, "Prima", True}, r(0))
         Assert.Equal(New Object() {Today.AddDays(3), Today.AddDays(1), "Rinvio", False}, r(1).Skip(1))
         Assert.Equal({r(1)(0).ToString(), e("id").ToString()}, Link().Single().Select(Function(v) v.ToString()))
+        ' Made all-day: the udienza is executed and the event, left on Google, comes in as a new row.
+        e("start") = New JObject From {{"date", Today.AddDays(4).ToString("yyyy-MM-dd")}} : e("end") = New JObject From {{"date", Today.AddDays(5).ToString("yyyy-MM-dd")}}
+        Indietro()
+        Cal("PUT", "/" & CStr(e("id")), e)
+        Sincronizza()
+        r = Righe("SELECT Id, Tipo, Data, Ora, Eseguita FROM Scadenze ORDER BY Id")
+        Assert.Equal({"1 3 09:00 True", "4 4 00:00 False"}, r.Skip(1).Select(Function(v) $"{v(1)} {(CDate(v(2)) - Today).Days} {v(3):HH:mm} {v(4)}"))
+        Assert.Equal({r(2)(0).ToString(), e("id").ToString()}, Link().Single().Select(Function(v) v.ToString()))
     End Sub
 
     <Fact> Sub NuoviEventiGoogleInAgenda()
@@ -109,6 +117,7 @@ Public Class SyncTests
         Dim ud = Scadenza(1, 1, "Udienza"), imp = Scadenza(4, 1, "Impegno")
         Sincronizza()
         For Each e In Eventi() : Cal("DELETE", "/" & CStr(e("id"))) : Next
+        Sql("UPDATE Scadenze SET DataUltimaModifica=NULL")
         Sincronizza()
         Assert.Equal({True, False}, Righe("SELECT Eseguita FROM Scadenze ORDER BY Id").Select(Function(v) CBool(v(0))))
     End Sub

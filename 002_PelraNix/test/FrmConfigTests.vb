@@ -1,4 +1,5 @@
 Imports Microsoft.Win32
+Imports System.Security.Cryptography
 
 ' Needs an X display (DISPLAY) and the service built at 001_IxriLia/src/bin/Debug/net48/IxriLia.exe.
 Public Class FrmConfigTests
@@ -62,7 +63,7 @@ Public Class FrmConfigTests
         Registry.LocalMachine.DeleteSubKeyTree(Chiave, False)
         Using f = Apri() : Assert.Equal(5D, Minuti(f).Value) : End Using
         Using k = Registry.LocalMachine.CreateSubKey(Chiave)
-            k.SetValue("NomeServer", "srv1") : k.SetValue("PassWordDB", "pw1") : k.SetValue("Intervallo", 600000)
+            k.SetValue("NomeServer", "srv1") : k.SetValue("PassWordDB", Convert.ToBase64String(ProtectedData.Protect(Text.Encoding.UTF8.GetBytes("pw1"), Nothing, DataProtectionScope.LocalMachine))) : k.SetValue("Intervallo", 600000)
         End Using
         Using f = Apri()
             Assert.Equal({"srv1", "pw1"}, {f.Controls("txtServer").Text, f.Controls("txtPWDSA").Text})
@@ -77,7 +78,9 @@ Public Class FrmConfigTests
         AddHandler f.Controls("Label6").VisibleChanged, Sub(s, e) avviso = avviso Or CType(s, Control).Visible
         Clicca(f, "btnOK", DialogResult.Yes)
         Dim k = Registry.LocalMachine.OpenSubKey(Chiave)
-        Assert.Equal({"srv2", "pw2", "420000"}, {k.GetValue("NomeServer"), k.GetValue("PassWordDB"), CStr(k.GetValue("Intervallo"))})
+        ' The password is stored encrypted.
+        Dim pw = Text.Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(k.GetValue("PassWordDB")), Nothing, DataProtectionScope.LocalMachine))
+        Assert.Equal({"srv2", "pw2", "420000"}, {k.GetValue("NomeServer"), pw, CStr(k.GetValue("Intervallo"))})
         Assert.True(avviso)
         Assert.True(f.IsDisposed)
         Attendi(Function() IO.File.Exists(lock) AndAlso IO.Directory.Exists("/proc/" & CInt("0" & IO.File.ReadAllText(lock).Trim())), 30)
