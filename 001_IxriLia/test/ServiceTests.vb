@@ -109,8 +109,7 @@ Public Class ServiceTests
 
     <Fact> Sub AbilitazioniDellUtenteODefault()
         ' Without MARS a reader left open by the user with no row would make the next call fail.
-        Using cn As New SqlClient.SqlConnection($"Data Source={Server};Database=StudioTest;UID=sa;PWD={Password}")
-            cn.Open()
+        Using cn = Apri("StudioTest", False)
             Dim n = Abilitazioni.myAbilitazioniAgenda(cn, "01", "ZZ"), a = Abilitazioni.myAbilitazioniAgenda(cn, "01", "AB")
             Assert.Equal((True, True, False), (a.Abilitato, a.Esporta, a.VediMotPrivati))
             Assert.Equal({Abilitazioni.SottoTipoAgenda.Si, Abilitazioni.SottoTipoAgenda.Si, Abilitazioni.SottoTipoAgenda.Si}, {a.Inserimento, a.VisualizzaVaria, a.Elimina})

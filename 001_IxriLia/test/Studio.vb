@@ -19,8 +19,8 @@ Public Module Studio
         Return SqlSu("StudioTest", q, valori)
     End Function
 
-    Public Function Apri(db As String) As SqlConnection
-        Apri = New SqlConnection($"Data Source={Server};Database={db};UID=sa;PWD={Password};MultipleActiveResultSets=true")
+    Public Function Apri(db As String, Optional mars As Boolean = True) As SqlConnection
+        Apri = New SqlConnection($"Data Source={Server};Database={db};UID=sa;PWD={Password};MultipleActiveResultSets={mars}")
         Apri.Open()
     End Function
 
