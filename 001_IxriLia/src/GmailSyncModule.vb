@@ -145,11 +145,11 @@ Module GmailSyncModule
 
             SistemaOra = True
 
-            Dim myAnsi As Long
-            myAnsi = (TimeZoneCorrente.GetUtcOffset(Now).Hours)
-            If (TimeZoneCorrente.IsDaylightSavingTime(Now)) Then myAnsi = myAnsi - 1
+            Dim OreFusoOrario As Long
+            OreFusoOrario = (TimeZoneCorrente.GetUtcOffset(Now).Hours)
+            If (TimeZoneCorrente.IsDaylightSavingTime(Now)) Then OreFusoOrario = OreFusoOrario - 1
 
-            If myAnsi <> 1 Then
+            If OreFusoOrario <> 1 Then
                 ScriviLog("Fuso orario non corretto, impossibile effettuare sincronizzazione", "", "x")
                 SistemaOra = False
                 Exit Function
@@ -237,7 +237,7 @@ Module GmailSyncModule
             If Nn(calRc!SyncToken) <> "" Then
                 'Non imposto data minima, uso synctoken
             End If
-            Dim TestoErrori As String
+            Dim NuovoSyncToken As String
 
             Dim events As Events
             Try
@@ -262,7 +262,7 @@ Module GmailSyncModule
 
             End While
 
-            TestoErrori = events.NextSyncToken
+            NuovoSyncToken = events.NextSyncToken
 
             'seconda fase: richiedo nuovamente gli eventi singoli nell'intervallo configurato, per gestire le eliminazioni definitive, situazione che non è gestita dal SyncToken
             request = calService.Events.List(calRc("CalendarId"))
@@ -540,7 +540,7 @@ Module GmailSyncModule
 
             ' allineo il SyncToken di GmailSetup
             Comm = New SqlCommand("UPDATE GmailSetup SET SyncToken=@SyncToken WHERE ID=@Id", Cn)
-            Comm.Parameters.AddWithValue("SyncToken", If(TestoErrori, ""))
+            Comm.Parameters.AddWithValue("SyncToken", If(NuovoSyncToken, ""))
             Comm.Parameters.AddWithValue("Id", calRc("Id"))
             Comm.ExecuteNonQuery()
 
@@ -550,7 +550,7 @@ Module GmailSyncModule
 
     End Sub
 
-    Private Function CercaIdScadenzaGoogle(ByVal calId As String, ByVal ScadId As String, ByRef idGoolge As String, ByRef DataSync As Date) As Boolean
+    Private Function CercaIdScadenzaGoogle(ByVal calId As String, ByVal ScadId As String, ByRef idGoogle As String, ByRef DataSync As Date) As Boolean
 
         Dim StrSql As String
         Dim Comm As SqlCommand
@@ -567,7 +567,7 @@ Module GmailSyncModule
 
             If Rc1.Read Then
                 CercaIdScadenzaGoogle = True
-                idGoolge = Rc1!IdScadenzaGmail
+                idGoogle = Rc1!IdScadenzaGmail
                 DataSync = Rc1!DataSincronizzazione
             Else
                 CercaIdScadenzaGoogle = False
@@ -583,7 +583,7 @@ Module GmailSyncModule
 
     End Function
 
-    Private Function CercaIdScadenzaVelvirexLex(ByVal calId As String, ByRef ScadId As String, ByVal idGoolge As String, ByRef DataSync As Date) As Boolean
+    Private Function CercaIdScadenzaVelvirexLex(ByVal calId As String, ByRef ScadId As String, ByVal idGoogle As String, ByRef DataSync As Date) As Boolean
 
         Dim StrSql As String
         Dim Comm As SqlCommand
@@ -595,7 +595,7 @@ Module GmailSyncModule
 
             Comm = New SqlCommand(StrSql, Cn)
             Comm.Parameters.AddWithValue("IdConfigurazione", calId)
-            Comm.Parameters.Add("IdGoogle", SqlDbType.VarChar).Value = If(idGoolge, "")
+            Comm.Parameters.Add("IdGoogle", SqlDbType.VarChar).Value = If(idGoogle, "")
             Rc1 = Comm.ExecuteReader
 
             If Rc1.Read Then
@@ -645,7 +645,7 @@ Module GmailSyncModule
 
     End Function
 
-    Private Sub CancellaRecordSync(ByVal idConfiguraqzione As String, ByVal parIdScad As String, ByVal paridGoogle As String)
+    Private Sub CancellaRecordSync(ByVal idConfigurazione As String, ByVal parIdScad As String, ByVal paridGoogle As String)
 
         Dim strSql As String
         Dim Comm As SqlCommand
@@ -654,13 +654,13 @@ Module GmailSyncModule
 
             strSql = "DELETE FROM GmailSyncTable WHERE IdConfigurazione=@IdConfigurazione AND IdScadenzaVelvirexLex=@IdScadenza AND IdScadenzaGmail=@IdGoogle"
             Comm = New SqlCommand(strSql, Cn)
-            Comm.Parameters.AddWithValue("IdConfigurazione", idConfiguraqzione)
+            Comm.Parameters.AddWithValue("IdConfigurazione", idConfigurazione)
             Comm.Parameters.AddWithValue("IdScadenza", parIdScad)
             Comm.Parameters.Add("IdGoogle", SqlDbType.VarChar).Value = If(paridGoogle, "")
             Comm.ExecuteNonQuery()
 
         Catch ex As Exception
-            ScriviLog(ex.Message, ex.StackTrace, idConfiguraqzione)
+            ScriviLog(ex.Message, ex.StackTrace, idConfigurazione)
         End Try
 
     End Sub
