@@ -146,8 +146,8 @@ Module GmailSyncModule
             SistemaOra = True
 
             Dim OreFusoOrario As Long
-            OreFusoOrario = (TimeZoneCorrente.GetUtcOffset(Now).Hours)
-            If (TimeZoneCorrente.IsDaylightSavingTime(Now)) Then OreFusoOrario = OreFusoOrario - 1
+            OreFusoOrario = TimeZoneCorrente.GetUtcOffset(Now).Hours
+            If TimeZoneCorrente.IsDaylightSavingTime(Now) Then OreFusoOrario = OreFusoOrario - 1
 
             If OreFusoOrario <> 1 Then
                 ScriviLog("Fuso orario non corretto, impossibile effettuare sincronizzazione", "", "x")
@@ -214,15 +214,14 @@ Module GmailSyncModule
             credential = GoogleWebAuthorizationBroker.AuthorizeAsync(secrets, Scopes, UserToAuth, CancellationToken.None, myMyIDataStore).Result
 
             'Create Google Calendar API service.
-            Service = New BaseClientService.Initializer(
-                )
+            Service = New BaseClientService.Initializer()
             Service.HttpClientInitializer = credential
             Service.ApplicationName = "VelvirexGoogleCal"
 
             calService = New CalendarService(Service)
 
-            remData_Vuoto.UseDefault = (False)
-            remData_PopUp.UseDefault = (False)
+            remData_Vuoto.UseDefault = False
+            remData_PopUp.UseDefault = False
             remRequest.Method = "popup"
             remRequest.Minutes = 0
             remData_PopUp.Overrides = New List(Of EventReminder)
@@ -230,9 +229,9 @@ Module GmailSyncModule
 
             Dim request As EventsResource.ListRequest = calService.Events.List(calRc("CalendarId"))
             request.UserIp = calRc!PIVA
-            request.SingleEvents = (False) 'REQUEST VUOTO PERCHE' NON USO PIU' SYNCTOKEN
+            request.SingleEvents = False 'REQUEST VUOTO PERCHE' NON USO PIU' SYNCTOKEN
             request.MaxResults = 2500 'gestione paginatto
-            request.ShowDeleted = (True)
+            request.ShowDeleted = True
 
             If Nn(calRc!SyncToken) <> "" Then
                 'Non imposto data minima, uso synctoken
@@ -267,8 +266,8 @@ Module GmailSyncModule
             'seconda fase: richiedo nuovamente gli eventi singoli nell'intervallo configurato, per gestire le eliminazioni definitive, situazione che non è gestita dal SyncToken
             request = calService.Events.List(calRc("CalendarId"))
             request.UserIp = calRc!PIVA
-            request.SingleEvents = (True)
-            request.ShowDeleted = (True)
+            request.SingleEvents = True
+            request.ShowDeleted = True
             request.MaxResults = 2500 'gestione paginatto
 
             request.TimeMax = DateAdd(DateInterval.Day, calRc!GiorniFuturo, Now.Date)
@@ -433,7 +432,6 @@ Module GmailSyncModule
                             Dim dataLimite As Date = DateAdd(DateInterval.Day, -calRc!GiorniPassato, Now.Date)
                             'Considero solo gli eventi nell'intervallo di giorni configurato
                             If remoteEvent.Start.DateTime >= dataLimite And remoteEvent.Start.DateTime <= DateAdd(DateInterval.Day, calRc!GiorniFuturo, Now.Date) Then
-                                rowScadenza = Nothing
                                 rowScadenza = CercaScadenzaVelvirexLex(idScadenza)
                                 If Not rowScadenza Is Nothing Then
                                     If rowScadenza!Eseguita = 0 Then
@@ -484,7 +482,6 @@ Module GmailSyncModule
                 Else
                     'Evento cancellato su Google: se collegato a una scadenza la do per eseguita secondo configurazione
                     If CercaIdScadenzaVelvirexLex(calRc("Id"), idScadenza, remoteEvent.Id, DataUltimaModificaGoogle) Then
-                        rowScadenza = Nothing
                         rowScadenza = CercaScadenzaVelvirexLex(idScadenza)
                         If rowScadenza IsNot Nothing AndAlso rowScadenza!Eseguita = 0 Then
                             If rowScadenza("Tipo") = 1 Then
@@ -621,7 +618,6 @@ Module GmailSyncModule
         Dim adoScadenza As SqlDataAdapter
 
         Try
-            Dim myrc As DataRow
 
             dtbScadenze = New DataTable
 
@@ -632,8 +628,7 @@ Module GmailSyncModule
             adoScadenza.Fill(dtbScadenze)
 
             If dtbScadenze.Rows.Count > 0 Then
-                myrc = dtbScadenze.Rows(0)
-                Return myrc
+                Return dtbScadenze.Rows(0)
             Else
                 Return Nothing
             End If
@@ -791,8 +786,6 @@ Module GmailSyncModule
                             dataRifInterno = DateS.AddDays(x)
 
                             'Serve per reinserire l'evento lato Google i correzione della sequence
-                            RemoteEventRip = New Google.Apis.Calendar.v3.Data.Event
-
                             RemoteEventRip = parEvent
                             RemoteEventRip.Id = ""
                             RemoteEventRip.ICalUID = ""
@@ -1021,7 +1014,7 @@ Module GmailSyncModule
                     Descrizione = Descrizione & "Numero GIP: " & Nn(parRow!NumeroGIP) & vbCrLf
                     Descrizione = Descrizione & "Avvocati controparte: 1) " & Nn(parRow!AvvContro1) & "   2) " & Nn(parRow!AvvContro2) & vbCrLf & vbCrLf
 
-                    Summary = "UD: " & Nn(parRow!Motivo) & " ~~ " & Trim$(Nn(parRow!Parte)) & "/" & Trim$((Nn(parRow!ControParte))) & " GIUD: " & (Trim$(Nn(parRow!Giudice)))
+                    Summary = "UD: " & Nn(parRow!Motivo) & " ~~ " & Trim$(Nn(parRow!Parte)) & "/" & Trim$(Nn(parRow!ControParte)) & " GIUD: " & Trim$(Nn(parRow!Giudice))
                     Location = Nn(parRow!Organo) & " SEDE: " & Nn(parRow!SedeTrib)
 
                 Case 2
@@ -1341,8 +1334,6 @@ Module GmailSyncModule
         'Da una stringa ritorna una stringa con aggiunti gli apici per memorizzare correttamente nel DB
 
         Dim StringaDaRitornare As String
-
-        StringaDaRitornare = St
 
         If InStr(St, "'") Then
             StringaDaRitornare = Replace(St, "'", "''")

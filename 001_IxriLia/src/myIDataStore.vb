@@ -26,8 +26,7 @@ Public Class myIDataStore
             Throw New ArgumentException("Key MUST have a value")
         End If
 
-        Dim serialized = NewtonsoftJsonSerializer.Instance.Serialize(value)
-        int_Campo = serialized
+        int_Campo = NewtonsoftJsonSerializer.Instance.Serialize(value)
         ' Completes at once, because the store is synchronous and in memory.
         Return Threading.Tasks.TaskEx.Delay(0)
 
