@@ -1,7 +1,7 @@
 Imports System.ServiceProcess
 Imports Microsoft.Win32
 
-' Jobs 1, 2 and 11: the service's timer, the run over the server's databases and its checks, the installer.
+' The service's timer, the run over the server's databases and its checks, the installer.
 Public Class ServiceTests
     Sub New()
         Prepara()

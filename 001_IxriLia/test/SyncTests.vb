@@ -1,6 +1,6 @@
 Imports Newtonsoft.Json.Linq
 
-' Jobs 3 to 10: GmailSyncModule.Sincronizza between the agenda on the SQL Server stand-in and the
+' GmailSyncModule.Sincronizza between the agenda on the SQL Server stand-in and the
 ' calendar stand-in, and the rules they rest on.
 Public Class SyncTests
     Sub New()
