@@ -35,7 +35,6 @@ Module Abilitazioni
                 myAbilitazioniAgenda.VisualizzaVaria = cmdReader.Item("AgendaVediVaria")
                 myAbilitazioniAgenda.Elimina = cmdReader.Item("AgendaElimina")
             End If
-            cmdReader.Close()
 
         Catch ex As Exception
             ScriviLog(ex.Message, ex.StackTrace, "x")

@@ -1178,8 +1178,6 @@ Module GmailSyncModule
             Rc1.Read()
             CercaAvvPrat = Nn(Rc1!Avvocato)
 
-            Rc1.Close()
-
         Catch ex As Exception
             ScriviLog(ex.Message, ex.StackTrace, "x")
         Finally
@@ -1208,9 +1206,6 @@ Module GmailSyncModule
             Else
                 GestSigle = False
             End If
-
-
-            Rc1.Close()
 
         Catch ex As Exception
             ScriviLog(ex.Message, ex.StackTrace, "x")
